@@ -72,6 +72,7 @@ Public Class ReportClass
         Dim sqlGetPaymentResult As String
         sqlGetPaymentResult = "select b.PayTypeID,c.PayType AS PayTypeName,SUM(b.Amount) AS TotalPay,SUM(Round(b.Amount*b.PrepaidDiscountPercent/100,2)) AS TotalPayDiscount, sum(paymentVAT) AS TotalVAT, IsSale, IsVAT, IsOtherReceipt from ordertransaction" & CopyTable & " a, paydetail" & CopyTable & " b, paytype c where a.transactionid=b.transactionid and a.computerid=b.computerid and b.PayTypeID=c.TypeID and a.TransactionStatusID=2 " & strCriteria & " group by b.PayTypeID,c.PayType,IsSale, IsVAT order by b.PayTypeID,c.PayType,IsSale DESC"
         dt = objDB.List(strSQL, objCnn)
+        PaymentResult = objDB.List(sqlGetPaymentResult, objCnn)
         objDB.sqlExecute("DROP TABLE IF EXISTS DummyServiceCharge", objCnn)
         objDB.sqlExecute("DROP TABLE IF EXISTS DummySaleBeforeVAT", objCnn)
         objDB.sqlExecute("DROP TABLE IF EXISTS DummySaleReport", objCnn)
