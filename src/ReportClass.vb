@@ -54,17 +54,17 @@ Public Class ReportClass
         PayByCreditMoney = objDB.List(sqlPayByCreditMoney, objCnn)
 
         strSQL = "select a.TransactionID,a.ComputerID,b.VATType,NoCustomer,SUM(c.SalePrice) AS TotalExcludePrice FROM OrderTransaction" & CopyTable & " a, OrderDetail" & CopyTable & " b, OrderDiscountDetail" & CopyTable & " c WHERE a.TransactionID=b.TransactionID AND a.ComputerID=b.ComputerID AND b.OrderDetailID=c.OrderDetailID AND b.TransactionID=c.TransactionID AND b.ComputerID=c.ComputerID AND a.ReceiptID > 0 AND b.ProductSetType NOT IN (-1,-3,-6) AND b.OrderStatusID IN (1,5) " & strCriteria & " GROUP BY a.TransactionID,a.ComputerID,b.VATType,NoCustomer"
-        objDB.sqlExecute("DROP TABLE IF EXISTS DummySaleReport", objCnn)
-        objDB.sqlExecute("create table DummySaleReport (TransactionID int, ComputerID int, VATType tinyint, NoCustomer int ,TotalProductSale decimal(18,4))", objCnn)
+        objDB.sqlExecute("DROP TEMPORARY TABLE IF EXISTS DummySaleReport", objCnn)
+        objDB.sqlExecute("create temporary table DummySaleReport (TransactionID int, ComputerID int, VATType tinyint, NoCustomer int ,TotalProductSale decimal(18,4))", objCnn)
         objDB.sqlExecute("insert into DummySaleReport " & strSQL, objCnn)
-        objDB.sqlExecute("DROP TABLE IF EXISTS DummyServiceCharge", objCnn)
-        objDB.sqlExecute("DROP TABLE IF EXISTS DummySaleBeforeVAT", objCnn)
+        objDB.sqlExecute("DROP TEMPORARY TABLE IF EXISTS DummyServiceCharge", objCnn)
+        objDB.sqlExecute("DROP TEMPORARY TABLE IF EXISTS DummySaleBeforeVAT", objCnn)
         strSQL = "select a.transactionid,a.computerid,b.OrderDetailID,b.HasServiceCharge,IF(b.OrderStatusID = 1,c.TotalRetailPrice,0) AS SalePriceBeforeVAT  FROM ordertransaction" & CopyTable & " a, orderdetail" & CopyTable & " b , orderdiscountdetail" & CopyTable & " c WHERE a.TransactionID=b.TransactionID AND a.ComputerID=b.ComputerID AND b.TransactionID=c.TransactionID AND b.ComputerID=c.ComputerID AND b.OrderDetailID=c.OrderDetailID AND a.ReceiptID > 0 AND b.ProductSetType NOT IN (-1,-3,-6) AND b.OrderStatusID IN (1,5) AND a.TransactionStatusID=2 " & strCriteria3
-        objDB.sqlExecute("create table DummySaleBeforeVAT (TransactionID int, ComputerID int, OrderDetailID int, HasServiceCharge int, SaleBeforeVAT decimal(18,6))", objCnn)
+        objDB.sqlExecute("create temporary table DummySaleBeforeVAT (TransactionID int, ComputerID int, OrderDetailID int, HasServiceCharge int, SaleBeforeVAT decimal(18,6))", objCnn)
         objDB.sqlExecute("ALTER TABLE DummySaleBeforeVAT ADD PRIMARY KEY (TransactionID,ComputerID,OrderDetailID)", objCnn)
         objDB.sqlExecute("insert into DummySaleBeforeVAT " & strSQL, objCnn)
         strSQL = "select transactionid,computerid,sum(SaleBeforeVAT) as TotalSaleBeforeVAT from DummySaleBeforeVAT WHERE HasServiceCharge=1 GROUP BY TransactionID,ComputerID"
-        objDB.sqlExecute("create table DummyServiceCharge (TransactionID int, ComputerID int, TotalSaleBeforeVAT decimal(18,6))", objCnn)
+        objDB.sqlExecute("create temporary table DummyServiceCharge (TransactionID int, ComputerID int, TotalSaleBeforeVAT decimal(18,6))", objCnn)
         objDB.sqlExecute("ALTER TABLE DummyServiceCharge ADD PRIMARY KEY (TransactionID,ComputerID)", objCnn)
         objDB.sqlExecute("insert into DummyServiceCharge " & strSQL, objCnn)
 
@@ -73,9 +73,9 @@ Public Class ReportClass
         sqlGetPaymentResult = "select b.PayTypeID,c.PayType AS PayTypeName,SUM(b.Amount) AS TotalPay,SUM(Round(b.Amount*b.PrepaidDiscountPercent/100,2)) AS TotalPayDiscount, sum(paymentVAT) AS TotalVAT, IsSale, IsVAT, IsOtherReceipt from ordertransaction" & CopyTable & " a, paydetail" & CopyTable & " b, paytype c where a.transactionid=b.transactionid and a.computerid=b.computerid and b.PayTypeID=c.TypeID and a.TransactionStatusID=2 " & strCriteria & " group by b.PayTypeID,c.PayType,IsSale, IsVAT order by b.PayTypeID,c.PayType,IsSale DESC"
         dt = objDB.List(strSQL, objCnn)
         PaymentResult = objDB.List(sqlGetPaymentResult, objCnn)
-        objDB.sqlExecute("DROP TABLE IF EXISTS DummyServiceCharge", objCnn)
-        objDB.sqlExecute("DROP TABLE IF EXISTS DummySaleBeforeVAT", objCnn)
-        objDB.sqlExecute("DROP TABLE IF EXISTS DummySaleReport", objCnn)
+        objDB.sqlExecute("DROP TEMPORARY TABLE IF EXISTS DummyServiceCharge", objCnn)
+        objDB.sqlExecute("DROP TEMPORARY TABLE IF EXISTS DummySaleBeforeVAT", objCnn)
+        objDB.sqlExecute("DROP TEMPORARY TABLE IF EXISTS DummySaleReport", objCnn)
         objDB.sqlExecute("DROP TABLE IF EXISTS DummyNoVAT", objCnn)
 
         outputString = ""
@@ -131,7 +131,7 @@ Public Class ReportClass
         Dim msg As String
 
         Dim TextFontStyle As String
-        Dim RowNumber, TotalAmount As Integer
+        Dim RowNumber As Integer, TotalAmount As Double
         Dim TotalNumberOfVAT0, TotalAmountOfVAT0, TotalNumberOfVAT7, TotalAmountOfVAT7 As Double
         Dim TotalVATForBill, TotalAmountForBill As Double
 

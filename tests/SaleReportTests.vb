@@ -23,9 +23,31 @@ Public Class SaleReportTests
             Assert.Equal("Cash", CStr(creditMoney.Rows(0)("PayTypeName")))
             AssertValues(creditMoney.Rows(0), "TotalPay", 50)
 
-            Dim workTables As New MySqlCommand("SHOW TABLES LIKE 'dummy%'", cnn)
-            Assert.Null(workTables.ExecuteScalar())
+            For Each workTable In {"DummySaleReport", "DummySaleBeforeVAT", "DummyServiceCharge"}
+                Assert.Throws(Of MySqlException)(Sub() Exec(cnn, "SELECT 1 FROM " & workTable))
+            Next
         End Using
+    End Sub
+
+    <Fact>
+    Public Sub RunsAtOnceOnOtherConnectionsKeepTheirOwnWorkTables()
+        Using cnn = Connect()
+            Reset(cnn)
+            AddSales(cnn, "")
+        End Using
+        ' Four users at once, each running the report of one bill ten times: bill 1 sells 3 in group type 1, bill 2 sells 1.
+        Dim users = Enumerable.Range(0, 4).Select(Function(user) Task.Factory.StartNew(
+            Function()
+                Dim sold = ""
+                Using cnn = Connect()
+                    For run As Integer = 1 To 10
+                        Dim payments As DataTable = Nothing, creditMoney As DataTable = Nothing
+                        sold &= CDbl(Report(cnn, 1, StartDate, EndDate, payments, creditMoney, user Mod 2 + 1, 1).Compute("SUM(Amount)", "")) & " "
+                    Next
+                End Using
+                Return sold
+            End Function, TaskCreationOptions.LongRunning)).ToArray()
+        Assert.Equal({"3", "1", "3", "1"}.Select(Function(amount) String.Concat(Enumerable.Repeat(amount & " ", 10))), users.Select(Function(user) user.Result))
     End Sub
 
     <Fact>

@@ -1,4 +1,4 @@
-' Rows for the tests: ReportClass makes and drops work tables in the one database, so no test runs beside another.
+' Rows for the tests: they all share the one database's rows, so no test runs beside another.
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 Public Module TestData
