@@ -23,8 +23,9 @@ Public Class SaleReportTests
             Assert.Equal("Cash", CStr(creditMoney.Rows(0)("PayTypeName")))
             AssertValues(creditMoney.Rows(0), "TotalPay", 50)
 
+            ' The work tables are gone from this connection when a table of their name can be made again.
             For Each workTable In {"DummySaleReport", "DummySaleBeforeVAT", "DummyServiceCharge"}
-                Assert.Throws(Of MySqlException)(Sub() Exec(cnn, "SELECT 1 FROM " & workTable))
+                Exec(cnn, "CREATE TEMPORARY TABLE " & workTable & " (x int)")
             Next
         End Using
     End Sub
