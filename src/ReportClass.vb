@@ -18,11 +18,11 @@ Public Class ReportClass
         Dim dt As DataTable
         Dim msg As String = ""
 
-        Dim dt3 As DataTable
-        dt3 = PrefObj.PropertyInfo(1, objCnn)
+        Dim dtPreference As DataTable
+        dtPreference = PrefObj.PropertyInfo(1, objCnn)
 
         Dim sqlPayByCreditMoney As String
-        If dt3.Rows(0).Item("ImportDataToCopyTable") = 1 Then
+        If dtPreference.Rows(0).Item("ImportDataToCopyTable") = 1 Then
             Dim ZeroCode As String
             For loopIndex = 1 To 4 - Len(ShopID.ToString)
                 ZeroCode = ZeroCode & "0"
@@ -142,7 +142,7 @@ Public Class ReportClass
         Dim GrandCustomerDiscount, GrandOtherDiscount, TotalSummaryByTransaction, GrandTotalSummaryByTransaction, GrandTotalProductByTransaction, GrandTotalProductGroupByTransaction, GrandTotalCreditMoneyByTransaction, GrandTotalNoVATPaymentByTransaction As Double
 
 
-        Dim dtTable2, dt3, PaymentType As DataTable
+        Dim dtTable2, dtPreference, PaymentType As DataTable
         Dim strSQL2 As String
         Dim RetailPrice As Double
         Dim TotalSalePriceBeforeVAT As Double
@@ -178,7 +178,7 @@ Public Class ReportClass
         BGColor = "white"
 
         PrefObj = New BackOfficeClass.Configuration.CPreferences
-        dt3 = PrefObj.PropertyInfo(1, objCnn)
+        dtPreference = PrefObj.PropertyInfo(1, objCnn)
 
         TextFontStyle = "smallText"
         RowNumber = 1
