@@ -19,5 +19,5 @@ CREATE TABLE IF NOT EXISTS PayDetail (PayDetailID int, TransactionID int, Comput
   PaymentVAT decimal(18,4) DEFAULT 0, PRIMARY KEY (TransactionID, ComputerID, PayDetailID));
 CREATE TABLE IF NOT EXISTS PayByCreditMoney (PayID int PRIMARY KEY, ShopID int, PayDate date, PayTypeID int, CreditMoneyStatusID int, PayAmount decimal(18,4),
   PaymentVAT decimal(18,4) DEFAULT 0);
--- Preference 1, read by both jobs: 1 in ImportDataToCopyTable makes them read the shop's copy tables (OrderTransaction0001, ...).
+-- Preference 1, read by both functions of ReportClass: 1 in ImportDataToCopyTable makes them read the shop's copy tables (OrderTransaction0001, ...).
 INSERT IGNORE INTO Property (PropertyID, ImportDataToCopyTable) VALUES (1, 0);
